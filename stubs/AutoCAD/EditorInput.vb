@@ -62,7 +62,7 @@ Namespace Autodesk.AutoCAD.EditorInput
             Dim line As String = Console.ReadLine()
             If line Is Nothing Then Return New PromptSelectionResult(PromptStatus.Cancel, Nothing)
             Dim names = filter.Values.Where(Function(v) v.TypeCode = DxfCode.Start).
-                SelectMany(Function(v) CStr(v.Value).Split(","c).Select(Function(name) name.Trim().ToUpperInvariant()))
+                SelectMany(Function(v) CStr(v.Value).Split(","c).Select(Function(name) name.Trim().ToUpperInvariant())).ToArray()
             Dim picked As New List(Of ObjectId)
             For Each word As String In line.Split({" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
                 Dim number As Integer
