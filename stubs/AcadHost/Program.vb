@@ -34,14 +34,15 @@ Module Program
         List(db)
 
         Dim commands = GetType(把直线和圆弧合并成PL).Assembly.GetTypes().SelectMany(Function(t) t.GetMethods()).
-            Where(Function(m) m.GetCustomAttribute(Of CommandMethodAttribute)() IsNot Nothing).ToList()
+            Where(Function(m) m.GetCustomAttribute(Of CommandMethodAttribute)() IsNot Nothing).
+            ToDictionary(Function(m) m.GetCustomAttribute(Of CommandMethodAttribute)().GlobalName, StringComparer.OrdinalIgnoreCase)
         Do
             Console.Write("Command: ")
             Dim name As String = Console.ReadLine()
             If name Is Nothing Then Exit Do
             name = name.Trim()
-            Dim command = commands.FirstOrDefault(Function(m) String.Equals(m.GetCustomAttribute(Of CommandMethodAttribute)().GlobalName, name, StringComparison.OrdinalIgnoreCase))
-            If command Is Nothing Then
+            Dim command As MethodInfo = Nothing
+            If Not commands.TryGetValue(name, command) Then
                 Console.WriteLine($"Unknown command ""{name}"".")
                 Continue Do
             End If
