@@ -100,9 +100,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub New(center As Point3d, radius As Double, startAngle As Double, endAngle As Double)
             Me.Center = center
             Me.Radius = radius
-            Me.StartAngle = startAngle - 2 * Math.PI * Math.Floor(startAngle / (2 * Math.PI))
-            Me.EndAngle = endAngle - 2 * Math.PI * Math.Floor(endAngle / (2 * Math.PI))
+            Me.StartAngle = Wrap(startAngle)
+            Me.EndAngle = Wrap(endAngle)
         End Sub
+
+        ''' <summary>The same angle in [0, 2π).</summary>
+        Private Shared Function Wrap(angle As Double) As Double
+            Return angle - 2 * Math.PI * Math.Floor(angle / (2 * Math.PI))
+        End Function
 
         Public ReadOnly Property EndParam As Double
             Get
