@@ -13,50 +13,53 @@ Public Class 把直线和圆弧合并成PL
         Dim DocLock As DocumentLock   '锁命令
         Dim Edt As Editor = Application.DocumentManager.MdiActiveDocument.Editor
         DocLock = Application.DocumentManager.MdiActiveDocument.LockDocument()
+        Try
 
-        Dim Sel As PromptSelectionResult = Nothing
-        Dim SelFilter As SelectionFilter
-        Dim FilterList(0) As TypedValue
-        With FilterList
-            ' Only LINE and ARC objects can be picked, so the Curve casts below hold.
-            .SetValue(New TypedValue(DxfCode.Start, "Line,Arc"), 0)
-        End With
-        SelFilter = New SelectionFilter(FilterList)
-        Dim Peo As New PromptSelectionOptions
-        Peo.MessageForAdding = "选择线与圆弧"
-        Sel = Edt.GetSelection(Peo, SelFilter)
-        Dim tmpobjids As ObjectId()
-        Dim oId As ObjectId
-        If Sel.Status = PromptStatus.OK AndAlso Sel.Value IsNot Nothing Then
-            Dim selset As SelectionSet = Sel.Value
-            tmpobjids = selset.GetObjectIds()
-            Dim objidc As New ObjectIdCollection
-            For Each oId In tmpobjids
-                objidc.Add(oId)
-            Next
-            ' A single curve is left untouched; joining needs at least two.
-            If objidc.Count > 1 Then
-                DwgPolyLine(objidc)
-
-                Dim dbDwgTmp As Database
-
-                ' Erasing walks the original id array, because the collection passed to
-                ' DwgPolyLine has been emptied by the time it returns.
-                For Each idTmp As ObjectId In tmpobjids
-
-                    dbDwgTmp = HostApplicationServices.WorkingDatabase
-                    Using transTha As Transaction = dbDwgTmp.TransactionManager.StartTransaction
-
-                        Dim EntityTmp As Entity = CType(transTha.GetObject(idTmp, OpenMode.ForWrite, False), Entity)
-                        '将原线图元删除  
-                        EntityTmp.Erase()
-                        transTha.Commit()
-                    End Using
-
+            Dim Sel As PromptSelectionResult = Nothing
+            Dim SelFilter As SelectionFilter
+            Dim FilterList(0) As TypedValue
+            With FilterList
+                ' Only LINE and ARC objects can be picked, so the Curve casts below hold.
+                .SetValue(New TypedValue(DxfCode.Start, "Line,Arc"), 0)
+            End With
+            SelFilter = New SelectionFilter(FilterList)
+            Dim Peo As New PromptSelectionOptions
+            Peo.MessageForAdding = "选择线与圆弧"
+            Sel = Edt.GetSelection(Peo, SelFilter)
+            Dim tmpobjids As ObjectId()
+            Dim oId As ObjectId
+            If Sel.Status = PromptStatus.OK AndAlso Sel.Value IsNot Nothing Then
+                Dim selset As SelectionSet = Sel.Value
+                tmpobjids = selset.GetObjectIds()
+                Dim objidc As New ObjectIdCollection
+                For Each oId In tmpobjids
+                    objidc.Add(oId)
                 Next
+                ' A single curve is left untouched; joining needs at least two.
+                If objidc.Count > 1 Then
+                    DwgPolyLine(objidc)
+
+                    Dim dbDwgTmp As Database
+
+                    ' Erasing walks the original id array, because the collection passed to
+                    ' DwgPolyLine has been emptied by the time it returns.
+                    For Each idTmp As ObjectId In tmpobjids
+
+                        dbDwgTmp = HostApplicationServices.WorkingDatabase
+                        Using transTha As Transaction = dbDwgTmp.TransactionManager.StartTransaction
+
+                            Dim EntityTmp As Entity = CType(transTha.GetObject(idTmp, OpenMode.ForWrite, False), Entity)
+                            '将原线图元删除  
+                            EntityTmp.Erase()
+                            transTha.Commit()
+                        End Using
+
+                    Next
+                End If
             End If
-        End If
-        DocLock.Dispose()
+        Finally
+            DocLock.Dispose()
+        End Try
     End Sub
 
     Private Sub DwgPolyLine(ByVal ObjectIdC As ObjectIdCollection)
