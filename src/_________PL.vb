@@ -182,9 +182,9 @@ Public Class 把直线和圆弧合并成PL
             ' The bulge is the sagitta over half the chord; half_w holds the full chord. A radius
             ' 1 quarter arc gives chord 1.414, sagitta 0.293 and bulge 0.414. A semicircle gives
             ' bulge 1.
-            half_h = A.Radius + Math.Sqrt(A.Radius ^ 2 - (half_w / 2) ^ 2)
+            half_h = A.Radius + Math.Sqrt(Math.Max(0, A.Radius ^ 2 - (half_w / 2) ^ 2))
         Else
-            half_h = A.Radius - Math.Sqrt(A.Radius ^ 2 - (half_w / 2) ^ 2)
+            half_h = A.Radius - Math.Sqrt(Math.Max(0, A.Radius ^ 2 - (half_w / 2) ^ 2))
         End If
         ' Half the total length gives the arc's midpoint.
         Dim Dis_1p1pe As Point3d = A.GetPointAtDist(A.GetDistanceAtParameter(A.EndParam) / 2)

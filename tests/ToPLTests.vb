@@ -65,10 +65,12 @@ Public Class ToPLTests
             A(-5, 0, 5, 90, 0),           ' 270°, prepended by its end
             A(60, -15, 5, 90, 180),       ' prepended by its start, so walked clockwise
             A(10, 10, 10, 270, 0),        ' appended by its start
-            A(60, 15, 5, 180, 270)}       ' appended by its end, so walked clockwise
+            A(60, 15, 5, 180, 270),       ' appended by its end, so walked clockwise
+            A(10, 10, 10, 45, 225)}       ' a semicircle on its own
 
         Assert.Equal({"walls -5,5,2.4142 0,0,0 10,0,0.4142 20,10,0 20,20,0",
-                      "pipes 40,-15,0 55,-15,-0.4142 60,-10,0.4142 60,10,-0.4142 55,15,0"}, ToPLTest(Drawing(curves)))
+                      "pipes 40,-15,0 55,-15,-0.4142 60,-10,0.4142 60,10,-0.4142 55,15,0",
+                      "0 17.0711,17.0711,1 2.9289,2.9289,0"}, ToPLTest(Drawing(curves)))
         Assert.All(curves, Sub(curve) Assert.True(curve.IsErased))
     End Sub
 
