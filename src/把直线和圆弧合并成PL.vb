@@ -169,38 +169,37 @@ Public Class 把直线和圆弧合并成PL
 
     End Sub
 
-    Private Function GetBulge(ByVal A As Arc, ByVal SEbo As Boolean) As Double
+    Private Function GetBulge(ByVal A As Arc, ByVal StartToEnd As Boolean) As Double
         Dim ArcAngle As Double
-        Dim half_h As Double
-        Dim half_w As Double
+        Dim Sagitta As Double
+        Dim Chord As Double
 
-        half_w = A.StartPoint.GetVectorTo(A.EndPoint).Length
+        Chord = A.StartPoint.GetVectorTo(A.EndPoint).Length
         ArcAngle = A.EndAngle - A.StartAngle
         ' This wraps arcs that cross angle 0; 350° to 10° gives -340°, which becomes 20°.
         If ArcAngle < 0 Then ArcAngle = (2 * Math.PI) + ArcAngle
         If ArcAngle > Math.PI Then
-            ' The bulge is the sagitta over half the chord; half_w holds the full chord. A radius
-            ' 1 quarter arc gives chord 1.414, sagitta 0.293 and bulge 0.414. A semicircle gives
-            ' bulge 1.
-            half_h = A.Radius + Math.Sqrt(Math.Max(0, A.Radius ^ 2 - (half_w / 2) ^ 2))
+            ' The bulge is the sagitta over half the chord. A radius 1 quarter arc gives chord
+            ' 1.414, sagitta 0.293 and bulge 0.414. A semicircle gives bulge 1.
+            Sagitta = A.Radius + Math.Sqrt(Math.Max(0, A.Radius ^ 2 - (Chord / 2) ^ 2))
         Else
-            half_h = A.Radius - Math.Sqrt(Math.Max(0, A.Radius ^ 2 - (half_w / 2) ^ 2))
+            Sagitta = A.Radius - Math.Sqrt(Math.Max(0, A.Radius ^ 2 - (Chord / 2) ^ 2))
         End If
         ' Half the total length gives the arc's midpoint.
-        Dim Dis_1p1pe As Point3d = A.GetPointAtDist(A.GetDistanceAtParameter(A.EndParam) / 2)
+        Dim MidPoint As Point3d = A.GetPointAtDist(A.GetDistanceAtParameter(A.EndParam) / 2)
         Dim D As Double
 
-        If SEbo = True Then
-            D = PtSide(A.StartPoint, Dis_1p1pe, A.EndPoint)
+        If StartToEnd = True Then
+            D = PtSide(A.StartPoint, MidPoint, A.EndPoint)
         Else
-            D = PtSide(A.EndPoint, Dis_1p1pe, A.StartPoint)
+            D = PtSide(A.EndPoint, MidPoint, A.StartPoint)
         End If
 
         ' A negative D means a counterclockwise pass, which needs a positive bulge.
         If D > 0 Then
-            Return (-(half_h / (half_w / 2)))
+            Return (-(Sagitta / (Chord / 2)))
         ElseIf D < 0 Then
-            Return (half_h / (half_w / 2))
+            Return (Sagitta / (Chord / 2))
         End If
 
     End Function
