@@ -64,16 +64,11 @@ Public Class 把直线和圆弧合并成PL
 
     Private Sub DwgPolyLine(ByVal ObjectIdC As ObjectIdCollection)
         Dim dbDwg As Database
-        Dim Edt As Editor = Application.DocumentManager.MdiActiveDocument.Editor
         Dim LayName As String
         Dim NewPolyline As Polyline
-        Dim CpObj As ObjectIdCollection
         Dim SureEntity As Boolean
 
         NewPolyline = New Polyline()
-        ' CpObj is the caller's collection, not a copy, so every Remove here also empties the
-        ' caller's list.
-        CpObj = ObjectIdC
         SureEntity = True
         LayName = ""
 
@@ -81,7 +76,7 @@ Public Class 把直线和圆弧合并成PL
         Using transTha As Transaction = dbDwg.TransactionManager.StartTransaction
 
             ' Each call uses the layer of the first curve still left in the collection.
-            Dim Entity As Entity = CType(transTha.GetObject(CpObj(0), OpenMode.ForRead), Entity)
+            Dim Entity As Entity = CType(transTha.GetObject(ObjectIdC(0), OpenMode.ForRead), Entity)
             LayName = Entity.Layer
         End Using
 
@@ -89,7 +84,7 @@ Public Class 把直线和圆弧合并成PL
         Do While SureEntity = True
             ' Every branch that removes an id leaves the For Each at once, so the collection is
             ' never enumerated after it changes.
-            For Each Entobj As ObjectId In CpObj
+            For Each Entobj As ObjectId In ObjectIdC
                 Using trans As Transaction = dbDwg.TransactionManager.StartTransaction
 
                     Dim LineEnt As Curve = CType(trans.GetObject(Entobj, OpenMode.ForWrite, False), Curve)
@@ -104,7 +99,7 @@ Public Class 把直线和圆弧合并成PL
                             NewPolyline.AddVertexAt(0, (LineEnt.StartPoint.Convert2d(New Plane())), 0, 0, 0)
                         End If
                         NewPolyline.AddVertexAt(1, (LineEnt.EndPoint.Convert2d(New Plane())), 0, 0, 0)
-                        CpObj.Remove(Entobj)
+                        ObjectIdC.Remove(Entobj)
                         SureEntity = True
                         Exit For
                     End If
@@ -116,7 +111,7 @@ Public Class 把直线和圆弧合并成PL
                         Else
                             NewPolyline.AddVertexAt(0, (LineEnt.EndPoint.Convert2d(New Plane())), 0, 0, 0)
                         End If
-                        CpObj.Remove(Entobj)
+                        ObjectIdC.Remove(Entobj)
                         SureEntity = True
                         Exit For
                     End If
@@ -126,7 +121,7 @@ Public Class 把直线和圆弧合并成PL
                         Else
                             NewPolyline.AddVertexAt(0, (LineEnt.StartPoint.Convert2d(New Plane())), 0, 0, 0)
                         End If
-                        CpObj.Remove(Entobj)
+                        ObjectIdC.Remove(Entobj)
                         SureEntity = True
                         Exit For
                     End If
@@ -137,7 +132,7 @@ Public Class 把直线和圆弧合并成PL
                             NewPolyline.SetBulgeAt(NewPolyline.NumberOfVertices - 1, GetBulge(LineEnt, True))
                         End If
                         NewPolyline.AddVertexAt(NewPolyline.NumberOfVertices, (LineEnt.EndPoint.Convert2d(New Plane())), 0, 0, 0)
-                        CpObj.Remove(Entobj)
+                        ObjectIdC.Remove(Entobj)
                         SureEntity = True
                         Exit For
                     End If
@@ -146,7 +141,7 @@ Public Class 把直线和圆弧合并成PL
                             NewPolyline.SetBulgeAt((NewPolyline.NumberOfVertices - 1), GetBulge(LineEnt, False))
                         End If
                         NewPolyline.AddVertexAt(NewPolyline.NumberOfVertices, (LineEnt.StartPoint.Convert2d(New Plane())), 0, 0, 0)
-                        CpObj.Remove(Entobj)
+                        ObjectIdC.Remove(Entobj)
                         SureEntity = True
                         Exit For
                     End If
@@ -156,15 +151,15 @@ Public Class 把直线和圆弧合并成PL
                     trans.Commit()
                 End Using
             Next
-            If CpObj.Count < 1 Then SureEntity = False
+            If ObjectIdC.Count < 1 Then SureEntity = False
         Loop
         NewPolyline.Layer = LayName
         DrawEntity(NewPolyline)
 
         ' Curves that could not join this chain become another polyline. Each call always takes at
         ' least one curve, so the recursion ends.
-        If CpObj.Count > 0 Then
-            DwgPolyLine(CpObj)
+        If ObjectIdC.Count > 0 Then
+            DwgPolyLine(ObjectIdC)
         End If
 
     End Sub
